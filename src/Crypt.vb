@@ -87,29 +87,23 @@ Public Class Crypt
             BKey(I) = Convert.ToByte(HKey.Substring(I * 2, 2), 16)
         Next
 
-        Dim Des = New TripleDESCryptoServiceProvider
-        Dim Trans = Des.CreateEncryptor(BKey, Bvi)
+        ' Padding a short key with zeros makes its second half a DES weak key, which Mono's
+        ' TripleDES refuses; Bouncy Castle's engine takes it, as the .NET Framework does.
+        Dim Des As New Org.BouncyCastle.Crypto.Paddings.PaddedBufferedBlockCipher(New Org.BouncyCastle.Crypto.Modes.CbcBlockCipher(New Org.BouncyCastle.Crypto.Engines.DesEdeEngine()))
+        Des.Init(True, New Org.BouncyCastle.Crypto.Parameters.ParametersWithIV(New Org.BouncyCastle.Crypto.Parameters.KeyParameter(BKey), Bvi))
 
         Dim CArray As Byte() = New Byte(CInt(HContent.Length / 2 - 1)) {}
         For J As Integer = 0 To CArray.Length - 1
             CArray(J) = Convert.ToByte(HContent.Substring(J * 2, 2), 16)
         Next
 
-        Dim Ms As New MemoryStream()
-        Dim Cs As New CryptoStream(Ms, Trans, CryptoStreamMode.Write)
-        Cs.Write(CArray, 0, CArray.Length)
-        Cs.FlushFinalBlock()
-        Cs.Close()
-
-        Dim TBArray As Byte() = Ms.ToArray()
+        Dim TBArray As Byte() = Des.DoFinal(CArray)
 
         Dim Sb As New StringBuilder()
         For I As Integer = 0 To TBArray.Length - 1
             If I = 8 Then Exit For
             Sb.Append(Hex(TBArray(I)).PadLeft(2, "0"))
         Next
-
-        Ms.Close()
 
         Return Sb.ToString()
     End Function
