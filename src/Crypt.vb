@@ -34,10 +34,10 @@ Public Class Crypt
         Return DESTn
     End Function
 
-    Public Function MAC_CBC(ByVal MacData As Byte()) As Byte()
+    Public Function MAC_CBC(ByVal Key As Byte(), ByVal MacData As Byte()) As Byte()
         Dim count As Integer = 0 ''存贮终端给CPU卡MAC数据包的个数 
-        Dim bufin As Byte() = Nothing   ''输入缓冲区 
-        Dim bufout As Byte() = Nothing  '输出缓冲区 
+        Dim bufin As Byte() = Key   ''输入缓冲区 
+        Dim bufout As Byte() = New Byte(7) {}  '输出缓冲区 
 
         Dim doublebuf As Byte()     '双方缓冲区，用于 DES和异或相互传递参数 
         Dim Tempbuf As Byte()            '临时缓冲区 
@@ -55,7 +55,8 @@ Public Class Crypt
         Dim i As Integer = 0
         Dim j As Integer = 0
         For i = 0 To count - 1
-            Array.Copy(MacData, 8 * i, Tempbuf, 0, 8) '将要处理的8字节数据包拷贝到临时缓冲区 
+            Tempbuf = New Byte(7) {}
+            Array.Copy(MacData, 8 * i, Tempbuf, 0, Math.Min(8, MacData.Length - 8 * i)) '将要处理的8字节数据包拷贝到临时缓冲区 
 
             For j = 0 To 7        ' 异或8字节
                 doublebuf(j) = doublebuf(j) Xor Tempbuf(j)
