@@ -141,7 +141,7 @@ Public Class AccessionCenter
             Array.Clear(BArray, 0, BArray.Length)
             HResult = String.Empty
             BKey = Func.GetBytesFromString(En.Name, 32)
-            For I = 0 To 30
+            For I = 0 To 31
                 HResult &= Hex(BKey(I)).PadLeft(2, "0")
             Next
 
@@ -186,7 +186,7 @@ Public Class AccessionCenter
                 Next
 
                 '写指纹
-                Select Case FPIndex
+                Select Case FPCount
                     Case 1
                         If Not Current.WriteBlocks_KeyB6Byte(12, 19, HResult, Message1, False) Then Throw New Exception(Message1)
                     Case 2

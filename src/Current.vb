@@ -110,7 +110,7 @@ Public Class Current
     End Sub
 
     Public Shared Sub SetKeyB(ByVal KeyB As String, ByVal SectorIndex As Integer)
-        Func.SetKeyA(KeyB, SectorIndex)
+        Func.SetKeyB(KeyB, SectorIndex)
     End Sub
 
     Public Shared Function ChangeB3(ByVal Sector As Short, ByVal KeyB As Byte(), ByRef Result As String, ByVal IsBeep As Boolean) As Boolean
