@@ -156,22 +156,27 @@ Friend Class MR303U
 
 #Region "CPU"
 
+    ''' <summary>
+    ''' The hex answer of a dcrf32 call that returned Code, or False with the reason.
+    ''' </summary>
+    Private Shared Function Answered(ByVal Code As Short, ByVal Data As System.Text.StringBuilder, ByRef ReturnData As String, ByRef Message As String, ByVal Reason As String) As Boolean
+        If Code <> 0 Then Return Refused(Message, Reason)
+        ReturnData = Data.ToString()
+        Return True
+    End Function
+
     Public Function SetCPU(ByVal T As CardCPU.SAMID, ByRef Message As String) As Boolean
         Return dc_setcpu(Handle, CByte(T)) = 0 OrElse Refused(Message, "dc_setcpu: no SAM slot " & CInt(T))
     End Function
 
     Public Function CPUReset(ByRef ReturnData As String, ByRef Message As String) As Boolean
         Dim Data As New System.Text.StringBuilder(1024), Size As Byte
-        If dc_cpureset_hex(Handle, Size, Data) <> 0 Then Return Refused(Message, "dc_cpureset_hex: the SAM does not answer")
-        ReturnData = Data.ToString()
-        Return True
+        Return Answered(dc_cpureset_hex(Handle, Size, Data), Data, ReturnData, Message, "dc_cpureset_hex: the SAM does not answer")
     End Function
 
     Public Function CPUAPDU(ByVal Command As String, ByRef recData As String, ByRef Message As String) As Boolean
         Dim Data As New System.Text.StringBuilder(1024), Size As Byte
-        If dc_cpuapdu_hex(Handle, CByte(Command.Length \ 2), Command, Size, Data) <> 0 Then Return Refused(Message, "dc_cpuapdu_hex: the SAM does not answer")
-        recData = Data.ToString()
-        Return True
+        Return Answered(dc_cpuapdu_hex(Handle, CByte(Command.Length \ 2), Command, Size, Data), Data, recData, Message, "dc_cpuapdu_hex: the SAM does not answer")
     End Function
 
     Public Function ConfigTypeAB(ByVal T As String, ByRef Message As String) As Boolean
@@ -184,16 +189,12 @@ Friend Class MR303U
 
     Public Function DCProResetHex(ByRef ReturnData As String, ByRef Message As String) As Boolean
         Dim Data As New System.Text.StringBuilder(1024), Size As Byte
-        If dc_pro_resethex(Handle, Size, Data) <> 0 Then Return Refused(Message, "dc_pro_resethex: no CPU card in the field")
-        ReturnData = Data.ToString()
-        Return True
+        Return Answered(dc_pro_resethex(Handle, Size, Data), Data, ReturnData, Message, "dc_pro_resethex: no CPU card in the field")
     End Function
 
     Public Function ProCommand(ByVal Command As String, ByRef ReturnData As String, ByRef Message As String) As Boolean
         Dim Data As New System.Text.StringBuilder(1024), Size As Byte
-        If dc_pro_commandhex(Handle, CByte(Command.Length \ 2), Command, Size, Data, 7) <> 0 Then Return Refused(Message, "dc_pro_commandhex: the CPU card does not answer")
-        ReturnData = Data.ToString()
-        Return True
+        Return Answered(dc_pro_commandhex(Handle, CByte(Command.Length \ 2), Command, Size, Data, 7), Data, ReturnData, Message, "dc_pro_commandhex: the CPU card does not answer")
     End Function
 
     Public Function EncryptDES(ByVal HexKey As String, ByVal sContent As String, ByRef Result As String, ByRef Message As String) As Boolean

@@ -93,6 +93,7 @@ HANDLE dc_init(int16_t port, int32_t baud)
     (void)baud;
     if (port != 100) return (HANDLE)(intptr_t)-1;
     opened = 1;
+    sam = 0;
     authenticated = -1;
     return OPEN;
 }
