@@ -13,7 +13,10 @@ Public Class AccessionCenter
         For I As Integer = 0 To 12
             HResult = Current.ChangeKeyA(I, Func.DefaultKey, Current.KeyType.Original, Func.GetKeyAString(I), Current.KeyType.Original, Message, False)
 
-            If Not HResult Then Return False
+            If Not HResult Then
+                Current.Quit()
+                Return False
+            End If
         Next
 
         Dim HPerson As New Person
