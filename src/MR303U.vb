@@ -143,8 +143,8 @@ Friend Class MR303U
         Return Key
     End Function
 
-    Public Function ChangeKeyA(ByVal Sector As Integer, ByVal OldKeyA As String, ByVal OleKeyAType As Current.KeyType, ByVal NewKeyA As String, ByVal NewKeyAType As Current.KeyType, ByRef Message As String, ByVal IsBeep As Boolean) As Boolean Implements iMifare.ChangeKeyA
-        If Not OpenSector(Sector, KeyToHex(OldKeyA, OleKeyAType), Message) Then Return False
+    Public Function ChangeKeyA(ByVal Sector As Integer, ByVal OldKeyA As String, ByVal OldKeyAType As Current.KeyType, ByVal NewKeyA As String, ByVal NewKeyAType As Current.KeyType, ByRef Message As String, ByVal IsBeep As Boolean) As Boolean Implements iMifare.ChangeKeyA
+        If Not OpenSector(Sector, KeyToHex(OldKeyA, OldKeyAType), Message) Then Return False
         Return WriteTrailer(Sector, Func.GetBytesFromHexString(6, KeyToHex(NewKeyA, NewKeyAType)), Func.GetBytesFromHexString(6, Func.GetKeyBString(Sector)), Message, IsBeep)
     End Function
 

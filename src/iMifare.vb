@@ -36,7 +36,7 @@ Interface iMifare
     ''' Each key has its own KeyType, so one call can move a sector between the Original and
     ''' Formatted key forms, as the initialize and reset methods do.
     ''' </summary>
-    Function ChangeKeyA(ByVal Sector As Integer, ByVal OldKeyA As String, ByVal OleKeyAType As Current.KeyType, ByVal NewKeyA As String, ByVal NewKeyAType As Current.KeyType, ByRef Message As String, ByVal IsBeep As Boolean) As Boolean
+    Function ChangeKeyA(ByVal Sector As Integer, ByVal OldKeyA As String, ByVal OldKeyAType As Current.KeyType, ByVal NewKeyA As String, ByVal NewKeyAType As Current.KeyType, ByRef Message As String, ByVal IsBeep As Boolean) As Boolean
 
     ''' <summary>
     ''' Clear KeyA to 000000
