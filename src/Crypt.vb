@@ -19,15 +19,11 @@ Public Class Crypt
         Dim CS As New CryptoStream(MS, Encrypt, CryptoStreamMode.Write)
         CS.Write(Data, 0, Data.Length)
 
-        Dim _DES As Byte() = New Byte(7) {}
-        _DES = MS.ToArray()
-
         CS.FlushFinalBlock()
 
         CS.Close()
 
-        ' get   the   encrypted   data 
-        Dim   DESTn As Byte()
+        Dim DESTn As Byte()
         DESTn = MS.ToArray()
         MS.Close()
 
@@ -36,7 +32,6 @@ Public Class Crypt
 
     Public Function MAC_CBC(ByVal Key As Byte(), ByVal MacData As Byte()) As Byte()
         Dim count As Integer = 0 ''存贮终端给CPU卡MAC数据包的个数 
-        Dim bufin As Byte() = Key   ''输入缓冲区 
         Dim bufout As Byte() = New Byte(7) {}  '输出缓冲区 
 
         Dim doublebuf As Byte()     '双方缓冲区，用于 DES和异或相互传递参数 
@@ -46,7 +41,7 @@ Public Class Crypt
         Tempbuf = New Byte(7) {}
 
         Array.Copy(bufout, doublebuf, 8)          '把初始向量拷贝到双方缓冲区
-        If MacData.Length Mod 8 = 0 Then        ' 3、MacData 初始化
+        If MacData.Length Mod 8 = 0 Then        ' MacData 初始化
             count = MacData.Length \ 8       '需要处理的数据包个数 
         Else
             count = MacData.Length \ 8 + 1
@@ -62,7 +57,7 @@ Public Class Crypt
                 doublebuf(j) = doublebuf(j) Xor Tempbuf(j)
             Next
 
-            Tempbuf = HCDES(bufin, doublebuf)  'DES加密 
+            Tempbuf = HCDES(Key, doublebuf)  'DES加密 
 
             Array.Copy(Tempbuf, doublebuf, 8)                    '处理后的8字节结果拷贝到双方缓冲区
 
