@@ -29,7 +29,6 @@ Public Class Current
             _CurrentDevice = value
             ' Both branches build an MR303U, so choosing any device always replaces the reader
             ' object with a new one.
-            Instance = Nothing
             Select Case value
                 Case DeviceType.MR303U
                     Instance = New MR303U()
@@ -185,15 +184,11 @@ Public Class Current
     End Function
 
     Public Shared Function InitializeConsumption(ByRef Message As String, ByVal IsBeep As Boolean) As Boolean
-        Dim Result As Boolean = False
-
         ' The consumption area is sector 13 alone, apart from the access sectors 0 to 12.
         Return Instance.ChangeKeyA(13, Func.DefaultKey, KeyType.Original, Func.GetKeyAString(13), KeyType.Original, Message, IsBeep)
     End Function
 
     Public Shared Function AntiInitializeConsumption(ByRef Message As String, ByVal IsBeep As Boolean) As Boolean
-        Dim Result As Boolean = False
-
         Return Instance.ChangeKeyA(13, Func.GetKeyAString(13), KeyType.Original, Func.DefaultKey, KeyType.Original, Message, IsBeep)
     End Function
 

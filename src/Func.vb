@@ -23,7 +23,6 @@ Friend Class Func
         For i = 0 To 3
             sendByte(i + startIndex) = secBytes(i)
         Next
-        secBytes = Nothing
     End Sub
 
     Public Shared Function GetUInt32FromBytes(ByVal srcB As Byte(), ByVal startIndex As Integer, ByVal Length As Integer) As UInteger
@@ -60,7 +59,6 @@ Friend Class Func
         For i = 0 To 1
             sendByte(i + startIndex) = secBytes(i)
         Next
-        secBytes = Nothing
     End Sub
 
     Public Shared Function GetBytesFromUInteger(ByVal srcInt As UInteger) As Byte()
@@ -104,7 +102,7 @@ Friend Class Func
         Dim secStr As String = ""
 
         For i = 0 To Length - 1
-            secStr &= Hex(srcB(startIndex + i)).ToString.PadLeft(2, "0"c)
+            secStr &= Hex(srcB(startIndex + i)).PadLeft(2, "0"c)
         Next
         ' A Length of zero gives an empty string. More than eight bytes overflows Int64 and
         ' throws.

@@ -29,7 +29,7 @@ Public Class IDCard
     End Function
 
     Private Shared Sub Close()
-        Dim iRet As Integer = CPIDMR.CloseCardReader()
+        CPIDMR.CloseCardReader()
     End Sub
 
 End Class
