@@ -169,7 +169,7 @@ Public Class AccessionCenter
                         If B.Length < BLength Then BLength = B.Length
 
                         For I = 0 To BLength - 1
-                            H.Append(Microsoft.VisualBasic.Hex(B(I)).PadLeft(2, "0"))
+                            H.Append(Hex(B(I)).PadLeft(2, "0"))
                         Next
 
                         HResult = H.ToString.PadRight(512, "0")
@@ -177,7 +177,7 @@ Public Class AccessionCenter
                         If B.Length < BLength Then BLength = B.Length
 
                         For I = 0 To BLength - 1
-                            H.Append(Microsoft.VisualBasic.Hex(B(I)).PadLeft(2, "0"))
+                            H.Append(Hex(B(I)).PadLeft(2, "0"))
                         Next
 
                         Dim F As String = H.ToString.PadRight(512, "0")

@@ -185,13 +185,11 @@ Public Class OffLineCardCenter
             ' The checksum covers only bytes 0-46, so later bytes do not change it.
             B(47) = GetCheckSum(B)
             If En.AllowedDoorList.Count > 16 Then
-                With En.AllowedDoorList
-                    ' Doors 16-255 fill bytes 48-287, which is 240 bytes up to the end of B.
-                    For i As Integer = 16 To En.AllowedDoorList.Count - 1
-                        If i = 256 Then Exit For
-                        B(48 + i - 16) = CType(En.AllowedDoorList(i), Byte)
-                    Next
-                End With
+                ' Doors 16-255 fill bytes 48-287, which is 240 bytes up to the end of B.
+                For i As Integer = 16 To En.AllowedDoorList.Count - 1
+                    If i = 256 Then Exit For
+                    B(48 + i - 16) = CType(En.AllowedDoorList(i), Byte)
+                Next
             End If
 
             Dim HexData As String = String.Empty
