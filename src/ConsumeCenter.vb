@@ -13,7 +13,7 @@ Public Class ConsumeCenter
 #Region ""
 
     Private Shared ReadOnly SectorIndex As UInt16 = 13
-    Private Shared _Tp As AccountType = AccountType.Money
+    Private Shared _ConsumptionType As AccountType = AccountType.Money
 
 #End Region
 
@@ -44,7 +44,7 @@ Public Class ConsumeCenter
             HC(6) = CByte(En.DateOfExpiration.Minute)
 
             '余额
-            Select Case _Tp
+            Select Case _ConsumptionType
                 Case AccountType.Money
                     Func.SetUInt32IntoBytes(HC, 7, CUInt(En.Value * 100))
                 Case AccountType.Times
@@ -62,7 +62,7 @@ Public Class ConsumeCenter
             HC(24) = CByte(Now.Minute)
             HC(25) = CByte(Now.Second)
 
-            Select Case _Tp
+            Select Case _ConsumptionType
                 Case AccountType.Money
                     Func.SetUInt32IntoBytes(HC, 26, CUInt(En.Value * 100))
                 Case AccountType.Times
@@ -77,7 +77,7 @@ Public Class ConsumeCenter
                 F &= Hex(HC(I)).PadLeft(2, "0")
             Next
 
-            If Not Current.WriteBlocks(52, 2, F, Message, True) Then Return False
+            If Not Current.WriteBlocks(SectorIndex * 4, 2, F, Message, True) Then Return False
             Return True
         Catch ex As Exception
             Message = ex.Message
@@ -97,10 +97,10 @@ Public Class ConsumeCenter
 
     Public Shared Property ConsumptionType() As AccountType
         Get
-            Return _Tp
+            Return _ConsumptionType
         End Get
         Set(ByVal Value As AccountType)           '类型:只能有一种类型能用
-            _Tp = Value
+            _ConsumptionType = Value
         End Set
     End Property
 
