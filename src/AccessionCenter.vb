@@ -6,9 +6,9 @@ Public Class AccessionCenter
     ''' </summary>
     Public Shared Function InitializeAccession(ByRef Message As String, IsBeep As Boolean) As Boolean
         Dim HResult As Boolean = False
-        Dim HKeyStr As String = String.Empty
+        Dim HCardNo As String = String.Empty
 
-        If Not Current.Ini(Message, HKeyStr) Then Return False
+        If Not Current.Ini(Message, HCardNo) Then Return False
 
         For I As Integer = 0 To 12
             HResult = Current.ChangeKeyA(I, Func.DefaultKey, Current.KeyType.Original, Func.GetKeyAString(I), Current.KeyType.Original, Message, False)
@@ -37,10 +37,10 @@ Public Class AccessionCenter
 
         Try
             Dim HResult As String = String.Empty
-            Dim HKeyStr As String = String.Empty
+            Dim HCardNo As String = String.Empty
             Dim Message1 As String = String.Empty
 
-            If Not Current.Ini(HResult, HKeyStr) Then Throw New Exception(HResult)
+            If Not Current.Ini(HResult, HCardNo) Then Throw New Exception(HResult)
 
             Dim BKey As Byte()
             Dim I, j As Integer
